@@ -51,6 +51,14 @@ Module MBVariable
         AddWait = 10
     End Enum
 
+    ''' <summary>
+    ''' Compared with ConnectionDataPack.ConnectionType by the reply parsers: USB HID (type 3) sets
+    ''' GlobalModbusRequestedLength, so only its read replies are checked against it.
+    ''' </summary>
+    Public Enum enCommunicationType
+        RS485 = 3
+    End Enum
+
 #Region "ProgressStatus"
     Private TmpFirstLine As Boolean = False
     Public GlobalModbusRequestedLength As Integer = 0
@@ -2233,6 +2241,26 @@ Module MBVariable
     End Function
 
     ''' <summary>
+    ''' Sends the first wlength bytes of MBTxBuf as one output report (report ID 0, then wlength,
+    ''' then the frame from index 2) and starts reading the reply report, which GetInputReportData
+    ''' decodes when it arrives. A report that is not accepted starts no read, so the caller times
+    ''' out.
+    ''' </summary>
+    Public Sub ExchangeInputAndOutputReports(ByVal wlength As Byte)
+        Dim outputReportBuffer(MyHid.Capabilities.OutputReportByteLength - 1) As Byte
+        Dim inputReportBuffer(MyHid.Capabilities.InputReportByteLength - 1) As Byte
+
+        outputReportBuffer(0) = 0
+        outputReportBuffer(1) = wlength
+        Array.Copy(MBTxBuf, 0, outputReportBuffer, 2, wlength)
+
+        If HidUsbClass.HidD_SetOutputReport(hidHandle, outputReportBuffer, outputReportBuffer.Length) Then
+            Dim myReadInputReportDelegate As New ReadInputReportDelegate(AddressOf myInputReport.Read)
+            myReadInputReportDelegate.BeginInvoke(hidHandle, readHandle, writeHandle, myDeviceDetected, inputReportBuffer, False, New AsyncCallback(AddressOf GetInputReportData), myReadInputReportDelegate)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Reconnects over USB with fixed settings: slave 1, 1500 ms scan, 5000 ms timeout and packet
     ''' delay, 5 retries. ConnectDevice copies these into ConnectionDataPack, so afterwards the
     ''' active connection type is 3 whatever it was before.
@@ -2257,17 +2285,22 @@ Module MBVariable
     End Function
 
     ''' <summary>
-    ''' Only connection type 3 is handled; any other type returns False.
+    ''' Connection types 1 and 2 (TCP/IP and SCADA) share the Modbus TCP path, 3 is USB HID and 4
+    ''' serial; any other type returns False.
     ''' </summary>
-    Private Function ConnectDevice() As Boolean
+    Public Function ConnectDevice() As Boolean
         Dim deviceResult As Integer
         Dim connectResult As Boolean = False
 
         ConnectionDataPack = _ConnectionStructure
 
         Select Case _ConnectionStructure.ConnectionType
+            Case 1, 2
+                deviceResult = TCPConnect2Device()
             Case 3
                 deviceResult = USBConnect2Device()
+            Case 4
+                deviceResult = SerialConnect2Device()
         End Select
 
         If deviceResult > 0 Then
@@ -2303,6 +2336,80 @@ Module MBVariable
                 ConnectStatus = False
             End If
         Catch ex As Exception
+            connectResult = -1
+        End Try
+
+        Return connectResult
+    End Function
+
+    ''' <summary>
+    ''' Returns 1 when the Modbus TCP socket is connected, 0 when the connect fails, and -1 on an
+    ''' exception, such as ModBusAddr or MaxRepeat outside the Byte range.
+    ''' </summary>
+    Private Function TCPConnect2Device() As Integer
+        Dim connectResult As Integer = 0
+
+        Try
+            FastRqstRspns = False
+
+            MBSlvAddrVar = CByte(_ConnectionStructure.ModBusAddr)
+            MBTimeOutVar = _ConnectionStructure.Timeout
+            MBRqstRptVar = CByte(_ConnectionStructure.MaxRepeat)
+            MBTcpAddrStr = _ConnectionStructure.TCPIPAddr
+            MBTcpPortNo = CUShort(_ConnectionStructure.ModBusPort)
+            MBPollTimeVar = _ConnectionStructure.ScanInterval
+
+            ' MbAsyncTcpConnect returns Nothing on success and the error text otherwise.
+            If MbAsyncTcpConnect(MBTcpAddrStr, MBTcpPortNo) Is Nothing Then
+                connectResult = 1
+                ConnectStatus = True
+            Else
+                ConnectStatus = False
+            End If
+        Catch ex As Exception
+            connectResult = -1
+        End Try
+
+        Return connectResult
+    End Function
+
+    ''' <summary>
+    ''' Opens MBSerPort with the port settings and the data and stop bits of RS232Settings. Returns 1
+    ''' when it is open and -1 when it cannot be opened.
+    ''' </summary>
+    Private Function SerialConnect2Device() As Integer
+        Dim connectResult As Integer = 0
+        Dim bitsPerByte As Integer
+
+        Try
+            FastRqstRspns = False
+
+            MBSlvAddrVar = CByte(_ConnectionStructure.ModBusAddr)
+            MBTimeOutVar = _ConnectionStructure.Timeout
+            MBRqstRptVar = CByte(_ConnectionStructure.MaxRepeat)
+            MBPollTimeVar = _ConnectionStructure.ScanInterval
+
+            If MBSerPort.IsOpen Then
+                MBSerPort.Close()
+            End If
+            MBSerPort.PortName = _ConnectionStructure.ComPort
+            MBSerPort.BaudRate = _ConnectionStructure.BaudRate
+            MBSerPort.Parity = CType(_ConnectionStructure.Parity, IO.Ports.Parity)
+            MBSerPort.DataBits = CInt(RS232Settings.DataBits)
+            MBSerPort.StopBits = CType(CInt(RS232Settings.StopBits), IO.Ports.StopBits)
+            MBSerPort.DtrEnable = _ConnectionStructure.DTR
+            MBSerPort.RtsEnable = _ConnectionStructure.RTS
+            MBSerPort.Open()
+
+            ' Start bit, data bits, parity bit and stop bits, rounded up to whole milliseconds:
+            ' 8N1 at 9600 baud is 10 bits, 1.04 ms, so 2.
+            bitsPerByte = 1 + MBSerPort.DataBits + CInt(RS232Settings.StopBits) + If(MBSerPort.Parity = IO.Ports.Parity.None, 0, 1)
+            OneByteTime = CUShort(Math.Ceiling(bitsPerByte * 1000.0 / MBSerPort.BaudRate))
+
+            connectResult = 1
+            ConnectStatus = True
+        Catch ex As Exception
+            ConnectStatus = False
             connectResult = -1
         End Try
 

@@ -183,7 +183,7 @@ Public Class ModBusHandle
     ''' byte count includes two trailing bytes that end up in buf(2) and buf(3). Write replies end
     ''' after four header bytes.
     ''' </summary>
-    Public Function ModBusReceiveDataHandleSerDtkm(SRKey As Byte, ByRef buf As Byte(), SlaveID As Byte) As Byte
+    Public Function ModBusReceiveDataHandleSerDaltero(SRKey As Byte, ByRef buf As Byte(), SlaveID As Byte) As Byte
 
         Dim ModBusOK As Byte = 0
 
@@ -320,11 +320,11 @@ Public Class ModBusHandle
     End Function
 
     ''' <summary>
-    ''' Like ModBusReceiveDataHandleSerDtkm, but the caller supplies the start address. It is
+    ''' Like ModBusReceiveDataHandleSerDaltero, but the caller supplies the start address. It is
     ''' written to buf(2) and buf(3) when the frame starts. The two trailing data bytes go into the
     ''' CRC but are not stored. Write replies overwrite the preloaded address in states 2 and 3.
     ''' </summary>
-    Public Function ModBusReceiveDataHandleDtkm(SRKey As Byte, ByRef buf As Byte(), SlaveID As Byte, StartAdrHigh As Byte, StartAdrLow As Byte) As Byte
+    Public Function ModBusReceiveDataHandleDaltero(SRKey As Byte, ByRef buf As Byte(), SlaveID As Byte, StartAdrHigh As Byte, StartAdrLow As Byte) As Byte
 
         Dim ModBusOK As Byte = 0
 
@@ -514,7 +514,7 @@ Public Class ModBusHandle
     ''' <summary>
     ''' Same frame as MBReadHoldingRegister, but with function code 0x23.
     ''' </summary>
-    Public Function MBReadHoldingRegisterDtkm(SlvAddr As Byte, DataAddr As Integer, NumOfReg As Byte, ByRef ModBusTxBuf As Byte()) As Byte
+    Public Function MBReadHoldingRegisterDaltero(SlvAddr As Byte, DataAddr As Integer, NumOfReg As Byte, ByRef ModBusTxBuf As Byte()) As Byte
         Dim tmpByte As Byte
 
         ModBusCRC = &HFFFF   'Clear CRC buf
