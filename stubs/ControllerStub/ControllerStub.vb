@@ -3,14 +3,14 @@
 ''' 127.0.0.1 with 65536 holding registers in memory, all zero at start. It answers function 3
 ''' (read), 6 (write one) and 16 (write many) and echoes the transaction and unit ids; a request that
 ''' runs past register 65535 gets exception 2, any other function exception 1. Counts come from the
-''' PDU; bytes after it (the RTU CRC that PrmTool appends) are ignored. Clients are served one after
-''' another until Stop. Start it with: mono ControllerStub.exe PORT
+''' PDU; bytes after it (the RTU CRC that PrmTool appends) are ignored. Each client is served on its own
+''' thread until Stop. Start it with: mono ControllerStub.exe PORT
 ''' </summary>
 Public Class ControllerStub
 
     Private ReadOnly Registers(65535) As UInt16
     Private ReadOnly Listener As TcpListener
-    Private Client As TcpClient
+    Private ReadOnly Clients As New List(Of TcpClient)
     Private Running As Boolean
 
     Public Sub New(ByVal port As Integer)
@@ -32,42 +32,59 @@ Public Class ControllerStub
     End Sub
 
     ''' <summary>
-    ''' Stops listening and drops the client that is connected, as a controller that goes away.
+    ''' Stops listening and drops the clients that are connected, as a controller that goes away.
     ''' </summary>
     Public Sub [Stop]()
         Running = False
         Listener.Stop()
-        If Client IsNot Nothing Then
-            Client.Close()
-        End If
+        SyncLock Clients
+            For Each client As TcpClient In Clients
+                client.Close()
+            Next
+        End SyncLock
     End Sub
 
     Private Sub Serve()
         Do While Running
             Try
-                Client = Listener.AcceptTcpClient()
-                Dim stream As NetworkStream = Client.GetStream()
-                Dim header(6) As Byte
-                Do While ReadExactly(stream, header)
-                    ' The MBAP length counts the unit id and everything after it.
-                    Dim body((header(4) * 256 + header(5)) - 2) As Byte
-                    If Not ReadExactly(stream, body) Then
-                        Exit Do
-                    End If
-                    Dim pdu() As Byte = Answer(body)
-                    Dim reply(6 + pdu.Length) As Byte
-                    Array.Copy(header, reply, 4)
-                    reply(4) = CByte((pdu.Length + 1) \ 256)
-                    reply(5) = CByte((pdu.Length + 1) And &HFF)
-                    reply(6) = header(6)
-                    Array.Copy(pdu, 0, reply, 7, pdu.Length)
-                    stream.Write(reply, 0, reply.Length)
-                Loop
-                Client.Close()
+                Dim client As TcpClient = Listener.AcceptTcpClient()
+                SyncLock Clients
+                    Clients.Add(client)
+                End SyncLock
+                Dim clientThread As New Thread(Sub() ServeClient(client)) With {.IsBackground = True}
+                clientThread.Start()
             Catch ex As Exception
-                ' A dropped client or a stopped listener ends this round.
+                ' A stopped listener ends the loop.
             End Try
         Loop
+    End Sub
+
+    Private Sub ServeClient(ByVal client As TcpClient)
+        Try
+            Dim stream As NetworkStream = client.GetStream()
+            Dim header(6) As Byte
+            Do While ReadExactly(stream, header)
+                ' The MBAP length counts the unit id and everything after it.
+                Dim body((header(4) * 256 + header(5)) - 2) As Byte
+                If Not ReadExactly(stream, body) Then
+                    Exit Do
+                End If
+                Dim pdu() As Byte = Answer(body)
+                Dim reply(6 + pdu.Length) As Byte
+                Array.Copy(header, reply, 4)
+                reply(4) = CByte((pdu.Length + 1) \ 256)
+                reply(5) = CByte((pdu.Length + 1) And &HFF)
+                reply(6) = header(6)
+                Array.Copy(pdu, 0, reply, 7, pdu.Length)
+                stream.Write(reply, 0, reply.Length)
+            Loop
+        Catch ex As Exception
+            ' A dropped client ends its thread.
+        End Try
+        client.Close()
+        SyncLock Clients
+            Clients.Remove(client)
+        End SyncLock
     End Sub
 
     Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal buffer() As Byte) As Boolean
@@ -86,6 +103,12 @@ Public Class ControllerStub
     ''' Carries out one request PDU and returns the reply PDU.
     ''' </summary>
     Private Function Answer(ByVal pdu() As Byte) As Byte()
+        SyncLock Registers
+            Return AnswerLocked(pdu)
+        End SyncLock
+    End Function
+
+    Private Function AnswerLocked(ByVal pdu() As Byte) As Byte()
         Dim functionCode As Byte = pdu(0)
         Dim address As Integer = pdu(1) * 256 + pdu(2)
         Dim quantity As Integer = pdu(3) * 256 + pdu(4)

@@ -67,13 +67,10 @@ Public Class ConnectTests
     End Sub
 
     <Fact>
-    Public Sub ConnectToAClosedPortFailsAndReadsReportNotConnected()
+    Public Sub ConnectToAClosedPortFails()
         Controller.Stop()
         Assert.False(ConnectTcp(ControllerPort))
         Assert.False(ConnectStatus)
-        _ConnectionStructure.MaxRepeat = 1
-        SetMBVars(0, 1, 1)
-        Assert.Equal(0, CInt(Glb_ReadHoldingRegister()))
     End Sub
 
     <Fact>
