@@ -28,6 +28,10 @@ Module TestSupport
         If Not File.Exists(languageFile) Then
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Language.xml"), languageFile)
         End If
+        ' A Windows Forms timer ticks only on the thread that started it, and xunit may run each
+        ' test on another thread: stop the module's timer and give this thread its message queue.
+        Tmr_TimeOut.Enabled = False
+        Application.DoEvents()
         AllLoopEnable = True
         FastRqstRspns = False
         ConnectStatus = False
