@@ -46,7 +46,7 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
-    Public Sub WriteThenReadBackTwoBlocks()
+    Public Sub ConnectWriteThenReadBackTwoBlocksAndDisconnect()
         Connect()
         Window.TxtStartAddr.Text = "300"
         Window.TxtWords.Text = "2"
@@ -59,6 +59,9 @@ Public Class MainFormTests
         Window.BtnRead.PerformClick()
         Assert.Equal("Read: 1", StateLabel.Text)
         Assert.Equal(New String() {"11", "22", "33", "44"}, Window.TxtValues.Lines)
+
+        Window.BtnDisconnect.PerformClick()
+        Assert.False(ConnectStatus)
     End Sub
 
     <Fact>

@@ -60,6 +60,15 @@ Public Class ModBusHandleTests
         Assert.Equal(1, CInt(Feed(New ModBusHandle, New Byte() {1, 3, 2, &H12, &H34, &HB5, &H33}, buf)(6)))
     End Sub
 
+    <Fact>
+    Public Sub BlockSettingsOutOfRangeFallBackToTheDefaults()
+        SetMBVars(100, 124, 0)
+        Assert.Equal(100, CInt(MBDtAddrVar))
+        Assert.Equal(MBWordOfBlckDef, MBWordOfBlckVar)
+        Assert.Equal(MBNumOfBlckDef, MBNumOfBlckVar)
+        Assert.Equal(MBDtAddrDef, CUShort(SetTxtVar("70000", MBDtAddrMin, MBDtAddrMax, MBDtAddrDef)))
+    End Sub
+
     Private Shared Function WritePrmFile(ByVal words() As UInt16, ByVal checksum As UInt32) As String
         Dim fileName As String = Path.GetTempFileName()
         Using writer As New BinaryWriter(File.Create(fileName))
