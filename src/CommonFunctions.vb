@@ -48,7 +48,7 @@ Public Class CommonFunctions
         Dim CSize2 As Byte = 0
         Dim ChrBuf_Temp As String = ""
         Dim i As Integer
-        Dim j As Byte
+        Dim j As Integer
 
 
         For j = 1 To ChrBuf.Length - 1
@@ -61,7 +61,8 @@ Public Class CommonFunctions
             ' Flag 0 or 4 becomes the high byte of each character. For example, flag 4 with byte
             ' &H10 gives U+0410.
             If ChrBuf(0) = 0 Or ChrBuf(0) = 4 Then
-                For j = 0 To 39 Step 2
+                ' A buffer shorter than 21 bytes holds fewer characters; the rest stay zero.
+                For j = 0 To Math.Min(39, (ChrBuf.Length - 2) * 2) Step 2
                     If Not (ChrBuf(j / 2) = 0 And ChrBuf(j / 2 + 1) = 0) Then
                         ' A space keeps high byte 0, so it stays U+0020.
                         If ChrBuf(j / 2 + 1) = &H20 Then
@@ -103,14 +104,12 @@ Public Class CommonFunctions
 
 
                 ResultChr1 = Encoding.Unicode.GetBytes(LcdStr)
-                ' The flag comes from the last character's high byte. Any high byte other than 4
-                ' is dropped.
+                ' The flag is 4 when any character's high byte is 4, else 0. Any high byte other
+                ' than 4 is dropped.
                 For i = 0 To ResultChr1.Length - 1 Step 2
                     ResultChr(i / 2 + 1) = ResultChr1(i)
                     If ResultChr1(i + 1) = 4 Then
                         ResultChr(0) = 4
-                    Else
-                        ResultChr(0) = 0
                     End If
                 Next
 

@@ -639,7 +639,7 @@ Module MBVariable
                 MbTcpDisConnect()
                 MbTcpConnect(MBTcpAddrStr, MBTcpPortNo)
             End If
-            If MBTcpSyc.Connected = True Then
+            If Not (MBTcpSyc Is Nothing) AndAlso MBTcpSyc.Connected = True Then
                 Try
                     MBTcpSyc.Send(write_data, 0, write_data.Length, SocketFlags.None)
                     Dim retl As Integer = MBTcpSyc.Receive(MBTcpSycBuffer, 0, MBTcpSycBuffer.Length, SocketFlags.None)
@@ -681,6 +681,7 @@ Module MBVariable
                 Case &H6
                     MBHandFunction.MBFuncErrValue = &H6
                     MBDataStatus = 1
+                    Array.Copy(TcpRxBuf, 6, read_data, 0, 6)
                 Case &H10
                     MBHandFunction.MBFuncErrValue = &H10
                     MBDataStatus = 1
@@ -741,7 +742,7 @@ Module MBVariable
                 MbAsyncTcpDisConnect()
                 MbAsyncTcpConnect(MBTcpAddrStr, MBTcpPortNo)
             End If
-            If MBTcpAsyc.Connected = True Then
+            If Not (MBTcpAsyc Is Nothing) AndAlso MBTcpAsyc.Connected = True Then
                 Try
                     ' use the ipsocket object to send data
                     MBTcpAsyc.BeginSend(write_data, 0, write_data.Length, SocketFlags.None, New AsyncCallback(AddressOf AsyncSend), write_data.Length)
@@ -814,7 +815,7 @@ Module MBVariable
                 MbAsyncTcpDisConnect()
                 MbAsyncTcpConnect(MBTcpAddrStr, MBTcpPortNo)
             End If
-            If MBTcpAsyc.Connected = True Then
+            If Not (MBTcpAsyc Is Nothing) AndAlso MBTcpAsyc.Connected = True Then
                 Try
                     ' use the ipsocket object to send data
                     MBTcpAsyc.Send(write_data, 0, write_data.Length, SocketFlags.None)
@@ -914,17 +915,21 @@ Module MBVariable
         Return checksumVal
     End Function
 
+    ''' <summary>
+    ''' Sums the first 128 bytes into 16 bits and returns them high byte first, as CrcCntrl reads
+    ''' an expected value. 128 bytes of 1 give 00 80.
+    ''' </summary>
     Public Function CheckSumWrite(arr() As Byte) As Byte()
 
         Dim checkVal(1) As Byte
         Dim checksumvalue As UInt32 = 0
 
         For i As Integer = 0 To 127
-            checksumvalue = checksumvalue + (checksumvalue + arr(i))
+            checksumvalue = checksumvalue + arr(i)
         Next
 
-        checkVal(0) = checksumvalue >> 24
-        checkVal(1) = checksumvalue >> 16
+        checkVal(0) = checksumvalue >> 8
+        checkVal(1) = checksumvalue And &HFF
 
         Return checkVal
 
@@ -1028,6 +1033,8 @@ Module MBVariable
                 Case &H6
                     MBHandFunction.MBFuncErrValue = &H6
                     MBDataStatus = 1
+                    ' The echo, unit id to value, goes to MBRxBuf(0) to (5) as the RTU parser stores it.
+                    Array.Copy(MBTcpAsycBuffer, 6, MBRxBuf, 0, 6)
                     Array.Copy(MBTcpAsycBuffer, 6, logBuf, 0, 256)
                     CreateLogFile(MBRxBuf, "CRC OK", DateTime.Now)
                     CreateLogFile(logBuf, "RxBuf", DateTime.Now)
@@ -1368,6 +1375,7 @@ Module MBVariable
             Dim DifNumber As Integer = MBWordOfBlckVar * MBNumOfBlckVar
             If (DifNumber > UsbMaxRdDataSize) Then
                 MBWordOfBlckVar = UsbMaxRdDataSize
+                OrgTbyt = UsbMaxRdDataSize
                 MBNumOfBlckVar = CType(DifNumber \ UsbMaxRdDataSize, Byte)
                 If ((DifNumber Mod UsbMaxRdDataSize) > 0) Then
                     OrgTbyt = CType(DifNumber Mod UsbMaxRdDataSize And &HFF, Byte)
@@ -1430,10 +1438,10 @@ Module MBVariable
                 MBRqstRpts = MBRqstRpts - 1
                 tVal = tVal + 1
 
-                ' When the last attempt ends without a reply, the USB HID link is closed, reopened
-                ' 100 ms later and granted one more attempt, once per block. If no device is
-                ' found, ConnectStatus stays False and that attempt returns 0.
-                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) Then
+                ' On a USB HID link, when the last attempt ends without a reply, the link is closed,
+                ' reopened 100 ms later and granted one more attempt, once per block. If no device
+                ' is found, ConnectStatus stays False and that attempt returns 0.
+                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) And (ConnectionDataPack.ConnectionType = 3) Then
                     Call UsbClosing()
                     Thread.Sleep(100)
                     UsbConnect()
@@ -1468,7 +1476,7 @@ Module MBVariable
                     strmessage = ""
                     tmpvar = 1
                 Case 2
-                    strmessage = "Modbus Error : " & MBErrCode(CType(MBHandFunction.MBFuncErrCode, Integer))
+                    strmessage = "Modbus Error : " & If(MBHandFunction.MBFuncErrCode < MBErrCode.Length, MBErrCode(MBHandFunction.MBFuncErrCode), CStr(MBHandFunction.MBFuncErrCode))
                     tmpvar = 2
                     CreateLogFile(MBTxBuf, "Modbus Error", DateTime.Now)
                     Return tmpvar
@@ -1596,6 +1604,7 @@ Module MBVariable
             Dim DifNumber As Integer = MBWordOfBlckVar * MBNumOfBlckVar
             If (DifNumber > UsbMaxWrDataSize) Then
                 MBWordOfBlckVar = UsbMaxWrDataSize
+                OrgTbyt = UsbMaxWrDataSize
                 MBNumOfBlckVar = CType(DifNumber \ UsbMaxWrDataSize, Byte)
                 If ((DifNumber Mod UsbMaxWrDataSize) > 0) Then
                     OrgTbyt = CType(DifNumber Mod UsbMaxWrDataSize And &HFF, Byte)
@@ -1647,7 +1656,7 @@ Module MBVariable
                 MBRqstRpts = MBRqstRpts - 1   'Bir Eksltip Geri Yolluyoruz
                 tVal = tVal + 1
 
-                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) Then
+                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) And (ConnectionDataPack.ConnectionType = 3) Then
                     Call UsbClosing()
                     Thread.Sleep(100)
                     UsbConnect()
@@ -1661,10 +1670,13 @@ Module MBVariable
 
             ' Set by GetInputReportData when a write echo names another start address. Subtracting
             ' 2, then the For step adding 1, resumes at the previous block, so that block and this
-            ' one are written again.
+            ' one are written again; the first block is written again alone. Only a block whose
+            ' echo was right clears cntIncorrectAddr.
             If (isIncorrectAddr = True) Then
                 isIncorrectAddr = False
-                j = j - 2
+                j = Math.Max(j - 2, 0)
+            ElseIf (statusgs = 1) Then
+                cntIncorrectAddr = 0
             End If
 
             Dim DtafDt As DateTime = DateAndTime.Now
@@ -1677,8 +1689,11 @@ Module MBVariable
                 CalculateTCP_Delay(remims)
             End If
 
+            ' The fifth wrong echo ends the write as a connection error.
             If (cntIncorrectAddr = 5) Then
                 tmpvar = 255
+                statusgs = 255
+                cntIncorrectAddr = 0
             End If
 
             Select Case statusgs
@@ -1690,10 +1705,9 @@ Module MBVariable
                     Return tmpvar
                 Case 1
                     strmessage = ""
-                    cntIncorrectAddr = 0
                     tmpvar = 1
                 Case 2
-                    strmessage = "Modbus Error : " & MBErrCode(CType(MBHandFunction.MBFuncErrCode, Integer))
+                    strmessage = "Modbus Error : " & If(MBHandFunction.MBFuncErrCode < MBErrCode.Length, MBErrCode(MBHandFunction.MBFuncErrCode), CStr(MBHandFunction.MBFuncErrCode))
                     CreateLogFile(MBTxBuf, "Modbus Error", DateTime.Now)
                     tmpvar = 2
                 Case 3
@@ -1821,7 +1835,7 @@ Module MBVariable
                 strmessage = ""
                 tmpvar = 1
             Case 2
-                strmessage = "Modbus Error : " & MBErrCode(CType(MBHandFunction.MBFuncErrCode, Integer))
+                strmessage = "Modbus Error : " & If(MBHandFunction.MBFuncErrCode < MBErrCode.Length, MBErrCode(MBHandFunction.MBFuncErrCode), CStr(MBHandFunction.MBFuncErrCode))
                 tmpvar = 2
             Case 3
                 strmessage = "Device Not Responding ! "
@@ -2105,6 +2119,7 @@ Module MBVariable
                     Case &H6
                         MBHandFunction.MBFuncErrValue = &H6
                         MBDataStatus = 1
+                        Array.Copy(MBTcpAsycBuffer, 6, MBRxBuf, 0, 6)
                     Case &H10
                         MBHandFunction.MBFuncErrValue = &H10
                         MBDataStatus = 1

@@ -71,6 +71,9 @@ Module MainControlModule
             fs.Close()
 
         Catch ex As Exception
+            If Not IsNothing(fs) Then
+                fs.Close()
+            End If
             MessageBox.Show("MainControlModule/ReadPrmFromFile()" & vbCrLf & ex.Message, MBVariable.MsgBxPrgTitleStr, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Array.Clear(MBVariable.PrmTypInfo, 0, MBVariable.PrmTypInfo.Length)
             Return False

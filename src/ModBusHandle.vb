@@ -233,9 +233,9 @@ Public Class ModBusHandle
 
             Case 5
                 ' buf(5) keeps the count minus the two trailing bytes, and this reduced value is
-                ' compared with the requested length. The received count must be at least 2 to fit
-                ' a Byte.
-                buf(5) = SRKey - 2   ' byte count of contained data NOT including byte count or CRC
+                ' compared with the requested length. A count of 0 or 1 wraps to 254 or 255, past
+                ' the cap, so it is handled as an over-long count.
+                buf(5) = (SRKey - 2) And &HFF   ' byte count of contained data NOT including byte count or CRC
                 ModBusCRC = CheckCRC(SRKey, ModBusCRC)
                 If (buf(1) = &H43) Then
                     ModBusBufPtr = 6
@@ -374,7 +374,7 @@ Public Class ModBusHandle
                 SRStatus = 5
 
             Case 5
-                buf(5) = SRKey - 2   ' byte count of contained data NOT including byte count or CRC
+                buf(5) = (SRKey - 2) And &HFF   ' byte count of contained data NOT including byte count or CRC
                 ModBusCRC = CheckCRC(SRKey, ModBusCRC)
                 If (buf(1) = &H43) Then
                     ModBusBufPtr = 6

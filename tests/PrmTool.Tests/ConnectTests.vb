@@ -51,6 +51,7 @@ Public Class ConnectTests
         SetMBVars(7, 1, 1)
         MBRegisterDataVar = 4321
         Assert.Equal(1, CInt(Glb_WriteSingleRegister()))
+        Assert.Equal(4321, CInt(MBSnglWrRtnData))
 
         SetMBVars(6, 3, 1)
         Assert.Equal(1, CInt(Glb_ReadHoldingRegister()))
@@ -64,6 +65,43 @@ Public Class ConnectTests
 
         Assert.Equal(2, CInt(Glb_ReadHoldingRegister()))
         Assert.Equal("ILLEGAL DATA ADDRESS", MBErrCode(MBHandFunction.MBFuncErrCode))
+    End Sub
+
+    <Fact>
+    Public Sub AnExceptionCodePastTheNamedOnesIsStillAModbusError()
+        Dim fake As Net.Sockets.TcpListener = StartFakeController(Function(pdu) New Byte() {&H83, 6})
+        Try
+            Assert.True(ConnectTcp(ControllerPort))
+            SetMBVars(0, 1, 1)
+            Assert.Equal(2, CInt(Glb_ReadHoldingRegister()))
+            Assert.Equal(6, CInt(MBHandFunction.MBFuncErrCode))
+        Finally
+            fake.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AReadWhoseLastAttemptFailsKeepsTheTcpLinkType()
+        Assert.True(ConnectTcp(ControllerPort))
+        Controller.Stop()
+        MBRqstRptVar = 1
+        MBTimeOutVar = 200
+        SetMBVars(0, 2, 1)
+
+        Assert.NotEqual(1, CInt(Glb_ReadHoldingRegister()))
+        Assert.Equal(ConnectionTypes.TCPIP, ConnectionDataPack.ConnectionType)
+        Assert.False(ConnectStatus)
+    End Sub
+
+    ''' <summary>
+    ''' A refused connect leaves an unconnected socket; the send's reconnect then finds no such host.
+    ''' </summary>
+    <Fact>
+    Public Sub ASendWhoseReconnectFindsNoHostEndsWithoutAnError()
+        Controller.Stop()
+        Assert.NotNull(MbAsyncTcpConnect("127.0.0.1", CUShort(ControllerPort)))
+        MBTcpAddrStr = "no such host"
+        WriteAsyncData_RainbowScada(1, CreateMbTcpHeader(1, MBTxBuf, 8))
     End Sub
 
     <Fact>

@@ -1,5 +1,6 @@
 ''' <summary>
-''' Request frames, the RTU reply parser, the parameter file reader and the Modbus TCP header.
+''' Request frames, the RTU reply parser, the parameter file reader, the Modbus TCP header, the
+''' write checksum and the device string encoding.
 ''' </summary>
 Public Class ModBusHandleTests
 
@@ -49,6 +50,25 @@ Public Class ModBusHandleTests
     End Sub
 
     <Fact>
+    Public Sub A43ReplyCountingUnderTwoBytesIsDroppedAndTheNextFrameRead()
+        ConnectionDataPack = New ConnectionParameters(True)
+        ConnectionDataPack.ConnectionType = ConnectionTypes.USB
+        GlobalModbusRequestedLength = 2
+        Dim frames() As Byte = {1, &H43, 1, 0, 0, 1, &H43, 4, &H12, &H34, &HAB, &HCD, &HE, &HE0}
+
+        For Each preloadsAddress As Boolean In {False, True}
+            Dim parser As New ModBusHandle
+            Dim buf(256) As Byte
+            Dim result As Byte
+            For Each frameByte As Byte In frames
+                result = If(preloadsAddress, parser.ModBusReceiveDataHandleDaltero(frameByte, buf, 1, 0, 0), parser.ModBusReceiveDataHandleSerDaltero(frameByte, buf, 1))
+            Next
+            Assert.Equal(1, CInt(result))
+            Assert.Equal(&H12, CInt(buf(6)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub OverUsbAReadReplyOfAnotherLengthThanRequestedIsRejected()
         ConnectionDataPack = New ConnectionParameters(True)
         ConnectionDataPack.ConnectionType = ConnectionTypes.USB
@@ -92,6 +112,18 @@ Public Class ModBusHandleTests
         Assert.Equal(10, CInt(data(0)))
         Assert.Equal(20, CInt(data(1)))
         Assert.Equal(65535, CInt(data(CnfgRegSize - 1)))
+    End Sub
+
+    <Fact>
+    Public Sub WriteChecksumIsTheByteSumHighByteFirst()
+        Assert.Equal(New Byte() {&H7F, &H80}, CheckSumWrite(Enumerable.Repeat(CByte(255), 128).ToArray()))
+    End Sub
+
+    <Fact>
+    Public Sub ShortAndCyrillicTextSurvivesTheDeviceStringEncoding()
+        Assert.Equal("Да", CommonFunctions.ChrToStrDtkm(CommonFunctions.StrToChrDtkm("Да")).TrimEnd(ChrW(0)))
+        Assert.Equal("Да ", CommonFunctions.ChrToStrDtkm(CommonFunctions.StrToChrDtkm("Да ")).TrimEnd(ChrW(0)))
+        Assert.Equal("", CommonFunctions.ChrToStrDtkm(CommonFunctions.StrToChrDtkm("")))
     End Sub
 
     <Fact>

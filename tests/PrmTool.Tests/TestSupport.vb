@@ -20,6 +20,38 @@ Module TestSupport
     Public ControllerPort As Integer
 
     ''' <summary>
+    ''' A controller for replies the stand-in never gives: each Modbus TCP request's PDU goes to
+    ''' answer, and the PDU it returns is sent back under the request's header. Stop the listener to
+    ''' end it.
+    ''' </summary>
+    Function StartFakeController(ByVal answer As Func(Of Byte(), Byte())) As Net.Sockets.TcpListener
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        ControllerPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        Dim serveThread As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                            Dim request(259) As Byte
+                            Dim count As Integer = client.GetStream().Read(request, 0, request.Length)
+                            Do While count > 7
+                                Dim pdu() As Byte = answer(request.Skip(7).Take(count - 7).ToArray())
+                                Dim reply() As Byte = request.Take(4).Concat({CByte(0), CByte(pdu.Length + 1), request(6)}).Concat(pdu).ToArray()
+                                client.GetStream().Write(reply, 0, reply.Length)
+                                count = client.GetStream().Read(request, 0, request.Length)
+                            Loop
+                        End Using
+                    Loop
+                Catch ex As Exception
+                    ' A stopped listener ends the thread.
+                End Try
+            End Sub) With {.IsBackground = True}
+        serveThread.Start()
+        Return listener
+    End Function
+
+    ''' <summary>
     ''' The program reads Language.xml and writes its log beside Application.StartupPath, which under
     ''' the test host is the host's folder, so the language file is put there too.
     ''' </summary>

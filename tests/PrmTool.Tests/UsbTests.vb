@@ -60,6 +60,45 @@ Public Class UsbTests
     End Sub
 
     <Fact>
+    Public Sub WholeUsbBlocksKeepTheirSizeToTheLastBlock()
+        Assert.True(UsbConnect())
+        MBRqstRptVar = 1
+        For i As Integer = 0 To 51
+            MBWrRegBuf(i) = CUShort(3000 + i)
+        Next
+        SetMBVars(3000, 52, 1)
+        Assert.Equal(1, CInt(Glb_WriteMultiRegister()))
+
+        SetMBVars(3000, 56, 1)
+        Assert.Equal(1, CInt(Glb_ReadHoldingRegister()))
+        Assert.Equal(MBWrRegBuf.Take(52).Concat(New UInt16(3) {}).ToArray(), MBRdRegBuf.Take(56).ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' The first five write echoes name the next address up, as from a device that has lost its
+    ''' place; a right echo would follow.
+    ''' </summary>
+    <Fact>
+    Public Sub FiveWriteEchoesOfAnotherAddressEndTheWriteAsAConnectionError()
+        Dim wrongEchoes As Integer = 0
+        Dim fake As Net.Sockets.TcpListener = StartFakeController(
+            Function(pdu)
+                wrongEchoes += 1
+                Return New Byte() {16, pdu(1), CByte(pdu(2) + If(wrongEchoes <= 5, 1, 0)), pdu(3), pdu(4)}
+            End Function)
+        Try
+            Environment.SetEnvironmentVariable("PRMTOOL_CONTROLLER_PORT", ControllerPort.ToString)
+            Assert.True(UsbConnect())
+            SetMBVars(2000, 2, 2)
+
+            Assert.Equal(255, CInt(Glb_WriteMultiRegister()))
+            Assert.Equal(5, wrongEchoes)
+        Finally
+            fake.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EachBootCommandSetsItsRegister()
         Assert.True(UsbConnect())
         Assert.True(SendBootCommand())
