@@ -1393,8 +1393,7 @@ Module MBVariable
 
         For j = 1 To MBNumOfBlckVar
             If FastRqstRspns = True Then
-                ' 250 equals FastRqstRspnsRtnVal.
-                Return 250
+                Return FastRqstRspnsRtnVal
             End If
             ' Block start addresses step by the full block size, e.g. base 100 with 28 words gives
             ' 100, 128, 156. The smaller last block still starts right after the full ones.
@@ -1428,7 +1427,7 @@ Module MBVariable
             Dim TempRqstRptCnt As Byte = MBRqstRpts    'RqstRpts u Limitini Tutar Sonra Her Halukarda Geri Yuükleyecek
             While (MBRqstRpts <> 0) And (_success = True) And AllLoopEnable = True  'RqstRpta Rakami Halaý Sıfırdan Buyukse Ve Succes De 1 Ise
                 If FastRqstRspns = True Then
-                    Return 250
+                    Return FastRqstRspnsRtnVal
                 End If
                 statusgs = Glb_ReadHoldingRegOnce()
 
@@ -1542,7 +1541,7 @@ Module MBVariable
                 Application.DoEvents()
                 Thread.Sleep(2)
                 If (FastRqstRspns) Then
-                    Return 250
+                    Return FastRqstRspnsRtnVal
                 End If
             End While
 
