@@ -1168,7 +1168,7 @@ Module MBVariable
             Return False
         End If
 
-        If (ConnectionDataPack.ConnectionType = 4) Then
+        If (ConnectionDataPack.ConnectionType = ConnectionTypes.SERIAL) Then
             MBRequestCnt = MBRequestCnt + 1
 
             RxBytCntr = 0
@@ -1208,7 +1208,7 @@ Module MBVariable
                 End If
             End While
 
-        ElseIf (ConnectionDataPack.ConnectionType = 1) Then
+        ElseIf (ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP) Then
 
             If (RqstTyp = RqstTypWrMulReg) Or (RqstTyp = RqstTypWrSingReg) Then
                 Tmr_TimeOut.Interval = MBTimeOutVar * 5
@@ -1240,7 +1240,7 @@ Module MBVariable
             End While
 
 
-        ElseIf (ConnectionDataPack.ConnectionType = 2) Then
+        ElseIf (ConnectionDataPack.ConnectionType = ConnectionTypes.SCADA) Then
 
 
             If (RqstTyp = RqstTypWrMulReg) Or (RqstTyp = RqstTypWrSingReg) Then
@@ -1271,7 +1271,7 @@ Module MBVariable
             End While
 
 
-        ElseIf (ConnectionDataPack.ConnectionType = 3) Then
+        ElseIf (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
             GlobalModbusRequestedLength = (MBWordOfBlckVar * 2) '14Byte için 28 sayısını bulmak için
 
             Try
@@ -1369,7 +1369,7 @@ Module MBVariable
         RxBytCntr = 0
         TxBytCntr = 0
 
-        If (ConnectionDataPack.ConnectionType = 3) Then
+        If (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
             ' Over USB a block holds at most 28 registers, so the whole range is split again.
             ' Example: 64 words in 1 block become 2 blocks of 28 and a last block of 8.
             Dim DifNumber As Integer = MBWordOfBlckVar * MBNumOfBlckVar
@@ -1409,7 +1409,7 @@ Module MBVariable
             usbconchk = False
 
             ' The last block shrinks only after its start address has been computed.
-            If ((j = MBNumOfBlckVar) And (MBNumOfBlckVar > 1) And (ConnectionDataPack.ConnectionType = 3)) Then
+            If ((j = MBNumOfBlckVar) And (MBNumOfBlckVar > 1) And (ConnectionDataPack.ConnectionType = ConnectionTypes.USB)) Then
                 MBWordOfBlckVar = OrgTbyt
             End If
 
@@ -1440,7 +1440,7 @@ Module MBVariable
                 ' On a USB HID link, when the last attempt ends without a reply, the link is closed,
                 ' reopened 100 ms later and granted one more attempt, once per block. If no device
                 ' is found, ConnectStatus stays False and that attempt returns 0.
-                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) And (ConnectionDataPack.ConnectionType = 3) Then
+                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) And (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
                     Call UsbClosing()
                     Thread.Sleep(100)
                     UsbConnect()
@@ -1459,7 +1459,7 @@ Module MBVariable
             Dim msafter As Double = DtafTm.TotalMilliseconds
             Dim mstime As Double = msafter - msbefore
             Dim remims As Integer = CInt(mstime)
-            If ConnectionDataPack.ConnectionType = 1 Or ConnectionDataPack.ConnectionType = 2 Then
+            If ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP Or ConnectionDataPack.ConnectionType = ConnectionTypes.SCADA Then
 
                 CalculateTCP_Delay(remims)
             End If
@@ -1486,7 +1486,7 @@ Module MBVariable
                     myDeviceDetected = False
                     ' For connection types 1 and 3, this stops polling and clears ConnectStatus
                     ' before returning.
-                    If ConnectionDataPack.ConnectionType = 1 Or ConnectionDataPack.ConnectionType = 3 Then
+                    If ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP Or ConnectionDataPack.ConnectionType = ConnectionTypes.USB Then
                         TCP_Perform_Connection_Close()
                     End If
                     Return tmpvar
@@ -1496,7 +1496,7 @@ Module MBVariable
                     tmpvar = 7
                     myDeviceDetected = False
 
-                    If ConnectionDataPack.ConnectionType = 1 Or ConnectionDataPack.ConnectionType = 3 Then
+                    If ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP Or ConnectionDataPack.ConnectionType = ConnectionTypes.USB Then
                         TCP_Perform_Connection_Close()
                     End If
 
@@ -1597,7 +1597,7 @@ Module MBVariable
         RxBytCntr = 0
         TxBytCntr = 0
 
-        If (ConnectionDataPack.ConnectionType = 3) Then
+        If (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
             ' Over USB at most 26 registers fit one write, so e.g. 60 words become blocks of 26,
             ' 26 and 8.
             Dim DifNumber As Integer = MBWordOfBlckVar * MBNumOfBlckVar
@@ -1629,7 +1629,7 @@ Module MBVariable
             strmessage = ""
             usbconchk = False
 
-            If ((j = MBNumOfBlckVar) And (MBNumOfBlckVar > 1)) And (ConnectionDataPack.ConnectionType = 3) Then
+            If ((j = MBNumOfBlckVar) And (MBNumOfBlckVar > 1)) And (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
                 MBWordOfBlckVar = OrgTbyt
             End If
 
@@ -1655,7 +1655,7 @@ Module MBVariable
                 MBRqstRpts = MBRqstRpts - 1   'Bir Eksltip Geri Yolluyoruz
                 tVal = tVal + 1
 
-                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) And (ConnectionDataPack.ConnectionType = 3) Then
+                If (MBRqstRpts = 0) And (usbconchk = False) And ((statusgs = 0) Or (statusgs = 3) Or (statusgs = 4)) And (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
                     Call UsbClosing()
                     Thread.Sleep(100)
                     UsbConnect()
@@ -1684,7 +1684,7 @@ Module MBVariable
             Dim mstime As Double = msafter - msbefore
             Dim remims As Integer = CInt(mstime)
 
-            If (ConnectionDataPack.ConnectionType = 1) Then
+            If (ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP) Then
                 CalculateTCP_Delay(remims)
             End If
 
@@ -1714,7 +1714,7 @@ Module MBVariable
                     StateLabel.Text = strmessage
                     tmpvar = 3
                     myDeviceDetected = False
-                    If ConnectionDataPack.ConnectionType = 1 Or ConnectionDataPack.ConnectionType = 2 Then
+                    If ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP Or ConnectionDataPack.ConnectionType = ConnectionTypes.SCADA Then
                         TCP_Perform_Connection_Close()
                     End If
                     Return tmpvar
@@ -1724,7 +1724,7 @@ Module MBVariable
                     myDeviceDetected = False
                     CreateLogFile(MBTxBuf, "TCP/IP CRC Error", DateTime.Now)
 
-                    If ConnectionDataPack.ConnectionType = 1 Or ConnectionDataPack.ConnectionType = 2 Then
+                    If ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP Or ConnectionDataPack.ConnectionType = ConnectionTypes.SCADA Then
                         TCP_Perform_Connection_Close()
                     End If
                     Return tmpvar
@@ -2090,7 +2090,7 @@ Module MBVariable
             Next
             ' The list always holds at least one sample here, so the average never divides by
             ' zero.
-            If ConnectionDataPack.ConnectionType = 1 Or ConnectionDataPack.ConnectionType = 3 Then
+            If ConnectionDataPack.ConnectionType = ConnectionTypes.TCPIP Or ConnectionDataPack.ConnectionType = ConnectionTypes.USB Then
                 MBTimeOutVar = CInt(total / TCPPackageTimingList.Count) * 3 ' *2 yapabilirsm
             End If
         End If
@@ -2282,7 +2282,7 @@ Module MBVariable
     Public Function UsbConnect() As Boolean
         Dim connectResult As Boolean = False
 
-        _ConnectionStructure.ConnectionType = 3
+        _ConnectionStructure.ConnectionType = ConnectionTypes.USB
         _ConnectionStructure.ModBusAddr = 1
         _ConnectionStructure.ScanInterval = 1500
         _ConnectionStructure.Timeout = WrTimeOut
@@ -2309,11 +2309,11 @@ Module MBVariable
         ConnectionDataPack = _ConnectionStructure
 
         Select Case _ConnectionStructure.ConnectionType
-            Case 1, 2
+            Case ConnectionTypes.TCPIP, ConnectionTypes.SCADA
                 deviceResult = TCPConnect2Device()
-            Case 3
+            Case ConnectionTypes.USB
                 deviceResult = USBConnect2Device()
-            Case 4
+            Case ConnectionTypes.SERIAL
                 deviceResult = SerialConnect2Device()
         End Select
 

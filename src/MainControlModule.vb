@@ -109,8 +109,7 @@ Module MainControlModule
         ''' </summary>
         Public Sub New(ByVal defVal As Boolean)
             If defVal = True Then
-                ' Value 1 is ConnectionTypes.TCPIP.
-                ConnectionType = 1
+                ConnectionType = ConnectionTypes.TCPIP
                 TCPIPAddr = "127.0.0.1"
                 ScanInterval = 1500
                 PackageDelay = 1000
