@@ -221,7 +221,7 @@ Module MBVariable
                     myDeviceDetected = FindTheHid()
                 End If
                 If myDeviceDetected = True Then
-                    ExchangeInputAndOutputReports(CType(wlength, Byte))
+                    ExchangeInputAndOutputReports(wlength)
                 End If
             Catch ex As Exception
                 returnState = False
@@ -265,7 +265,7 @@ Module MBVariable
                     myDeviceDetected = FindTheHid()
                 End If
                 If myDeviceDetected = True Then
-                    ExchangeInputAndOutputReports(CType(wlength, Byte))
+                    ExchangeInputAndOutputReports(wlength)
                 End If
             Catch ex As Exception
                 returnState = False
@@ -309,7 +309,7 @@ Module MBVariable
                     myDeviceDetected = FindTheHid()
                 End If
                 If myDeviceDetected = True Then
-                    ExchangeInputAndOutputReports(CType(wlength, Byte))
+                    ExchangeInputAndOutputReports(wlength)
                 End If
             Catch ex As Exception
                 returnState = False
@@ -351,9 +351,9 @@ Module MBVariable
     Public Sub Inıt_Data(ByRef databuf() As UInt16)
         Dim regaddrs As Int32
         Dim tmpIx As Integer
-        regaddrs = CType(MBRxBuf(2), Int32)
+        regaddrs = MBRxBuf(2)
         regaddrs = regaddrs << 8
-        regaddrs = regaddrs Or CType(MBRxBuf(3), Int32)
+        regaddrs = regaddrs Or MBRxBuf(3)
         Dim tmp As Integer
 
         If RequestType <> &H23 Then
@@ -362,8 +362,8 @@ Module MBVariable
             j2 = MBWordOfBlckVar - 1
 
             For tmpIx = MBDtAddrVar To MBDtAddrVar + j2
-                tmp = CType(MBRxBuf(6 + ((tmpIx - MBDtAddrVar) * 2)), Int32) * 256 And &HFF00
-                tmp = tmp + (CType(MBRxBuf(7 + ((tmpIx - MBDtAddrVar) * 2)), Int32) And &HFF)
+                tmp = MBRxBuf(6 + ((tmpIx - MBDtAddrVar) * 2)) * 256 And &HFF00
+                tmp = tmp + (MBRxBuf(7 + ((tmpIx - MBDtAddrVar) * 2)) And &HFF)
                 databuf(MBRdRegBufIx) = CType(tmp, UInt16)
                 MBRdRegBufIx += 1
             Next
@@ -374,8 +374,8 @@ Module MBVariable
                 j = MBWordOfBlckVar - 1
 
                 For tmpIx = MBDtAddrVar To MBDtAddrVar + j
-                    tmp = CType(MBRxBuf(6 + ((tmpIx - MBDtAddrVar) * 2)), Int32) * 256 And &HFF00
-                    tmp = tmp + (CType(MBRxBuf(7 + ((tmpIx - MBDtAddrVar) * 2)), Int32) And &HFF)
+                    tmp = MBRxBuf(6 + ((tmpIx - MBDtAddrVar) * 2)) * 256 And &HFF00
+                    tmp = tmp + (MBRxBuf(7 + ((tmpIx - MBDtAddrVar) * 2)) And &HFF)
                     databuf(MBRdRegBufIx) = CType(tmp, UInt16)
                     MBRdRegBufIx += 1
                 Next
@@ -397,8 +397,8 @@ Module MBVariable
         j = MBWordOfBlckVar - 1
 
         For tmpIx = MBDtAddrVar To MBDtAddrVar + j
-            tmp = CType(MBRxBuf(((tmpIx - MBDtAddrVar) * 2)), Int32) * 256 And &HFF00
-            tmp = tmp + (CType(MBRxBuf(((tmpIx - MBDtAddrVar) * 2) + 1), Int32) And &HFF)
+            tmp = MBRxBuf(((tmpIx - MBDtAddrVar) * 2)) * 256 And &HFF00
+            tmp = tmp + (MBRxBuf(((tmpIx - MBDtAddrVar) * 2) + 1) And &HFF)
             databuf(MBRdRegBufIx) = CType(tmp, UInt16)
             MBRdRegBufIx += 1
         Next
@@ -535,7 +535,7 @@ Module MBVariable
 
             ' The socket family follows the parsed address, so IPv4 and IPv6 addresses both work.
             MBTcpSyc = New Socket(IPAddress.Parse(ip).AddressFamily, SocketType.Stream, ProtocolType.Tcp)
-            MBTcpSyc.Connect(New IPEndPoint(IPAddress.Parse(ip), CType(port, Integer)))
+            MBTcpSyc.Connect(New IPEndPoint(IPAddress.Parse(ip), port))
 
             ' Timeouts are set after Connect, so they limit each Send and Receive but not the
             ' connect itself.
@@ -593,7 +593,7 @@ Module MBVariable
             End If
 
             MBTcpAsyc = New Socket(IPAddress.Parse(ip).AddressFamily, SocketType.Stream, ProtocolType.Tcp)
-            MBTcpAsyc.Connect(New IPEndPoint(IPAddress.Parse(ip), CType(port, Integer)))
+            MBTcpAsyc.Connect(New IPEndPoint(IPAddress.Parse(ip), port))
             ' NoDelay sends each small request at once instead of holding it for coalescing.
             MBTcpAsyc.NoDelay = True
             ' Set after Connect, so the connect itself still blocks; later Receive calls must be
@@ -671,7 +671,7 @@ Module MBVariable
     ''' </summary>
     Public Sub MbTcpRxDataHandle(ByVal id As UInt16, ByVal TcpRxBuf() As Byte, ByRef read_data() As Byte)
         Dim retId As Integer
-        retId = ((CType(TcpRxBuf(0), Integer) * 256) And &HFF00) + CType(TcpRxBuf(1), Integer)
+        retId = ((TcpRxBuf(0) * 256) And &HFF00) + TcpRxBuf(1)
         If (id = CType(retId, Int16)) And (MBSlvAddrVar = TcpRxBuf(6)) Then
             Select Case TcpRxBuf(7)
                 Case &H3
@@ -951,7 +951,7 @@ Module MBVariable
         Else
             i = 0
             Do
-                Data = CType(Arr(i), UInt32)
+                Data = Arr(i)
                 j = 0
                 Do
                     c = CrcVal >> 31
@@ -982,7 +982,7 @@ Module MBVariable
         Dim retId As Integer
         Dim logBuf(256) As Byte
 
-        retId = ((CType(MBTcpAsycBuffer(0), Integer) * 256) And &HFF00) + CType(MBTcpAsycBuffer(1), Integer)
+        retId = ((MBTcpAsycBuffer(0) * 256) And &HFF00) + MBTcpAsycBuffer(1)
         ' Bytes 0-1 echo the transaction id and byte 6 the unit id. Both must match what was sent,
         ' or the frame is ignored.
         If (MBTcpFncId = CType(retId, Int16)) And (MBSlvAddrVar = MBTcpAsycBuffer(6)) Then
@@ -1284,7 +1284,7 @@ Module MBVariable
                 If (myDeviceDetected = True) Then
 
 
-                    ExchangeInputAndOutputReports(CType(wlength, Byte))
+                    ExchangeInputAndOutputReports(wlength)
                 End If
 
             Catch ex As Exception
@@ -1830,7 +1830,7 @@ Module MBVariable
                 Return tmpvar
             Case 1
                 ' High byte at 4, low byte at 5: 01 2C gives 300.
-                MBSnglWrRtnData = ((CType(MBRxBuf(4), Integer) * 256) And &HFF00) + (CType(MBRxBuf(5), Integer) And &HFF)
+                MBSnglWrRtnData = ((MBRxBuf(4) * 256) And &HFF00) + (MBRxBuf(5) And &HFF)
                 strmessage = ""
                 tmpvar = 1
             Case 2
@@ -1928,7 +1928,7 @@ Module MBVariable
                     myDeviceDetected = FindTheHid()
                 End If
                 If myDeviceDetected = True Then
-                    ExchangeInputAndOutputReports(CType(wlength, Byte))
+                    ExchangeInputAndOutputReports(wlength)
                 End If
             Catch ex As Exception
                 returnState = False
@@ -1963,7 +1963,7 @@ Module MBVariable
         Dim DataAdd As Integer = DataCRC
         Dim TempVar As Byte
         Dim i As Byte
-        DataAdd = DataAdd Xor CType(Data, Integer)
+        DataAdd = DataAdd Xor Data
         For i = 0 To 7
             TempVar = CType(DataAdd And &H1, Byte)
             ' Integer division by 2 with the mask is a logical right shift of the 16-bit value.
@@ -2107,7 +2107,7 @@ Module MBVariable
     Public Sub AsyncReceive(ByVal result As System.IAsyncResult)
         If result.IsCompleted Then
             Dim retId As Integer
-            retId = ((CType(MBTcpAsycBuffer(0), Integer) * 256) And &HFF00) + CType(MBTcpAsycBuffer(1), Integer)
+            retId = ((MBTcpAsycBuffer(0) * 256) And &HFF00) + MBTcpAsycBuffer(1)
             If (MBTcpFncId = CType(retId, Int16)) And (MBSlvAddrVar = MBTcpAsycBuffer(6)) Then
                 RxBytCntr = MBTcpAsycBuffer(5) + 6
                 Select Case MBTcpAsycBuffer(7)

@@ -35,14 +35,14 @@ Module MainControlModule
                 'чтение заголовка NMO
                 For counter = 0 To 2
                     temp16 = reader.ReadUInt16
-                    csum = csum + CInt(temp16)
+                    csum = csum + temp16
                     MBVariable.PrmTypInfo(counter) = temp16
                 Next
 
                 'чтение самого тела файла
                 For counter = 0 To cnfgBinFileSize - 1
                     temp16 = reader.ReadUInt16
-                    csum = csum + CInt(temp16)
+                    csum = csum + temp16
                     DataBuf(counter) = temp16
                 Next 'counter
 
