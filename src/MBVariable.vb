@@ -1905,7 +1905,6 @@ Module MBVariable
         Catch ex As Exception
             ' Reached when the hex text contains letters. The function then returns 0, which
             ' Glb_SendRequet rejects, so that attempt reports 255.
-            Dim errMessage As String = ex.Message
         End Try
     End Function
 
@@ -2280,8 +2279,6 @@ Module MBVariable
     ''' active connection type is 3 whatever it was before.
     ''' </summary>
     Public Function UsbConnect() As Boolean
-        Dim connectResult As Boolean = False
-
         _ConnectionStructure.ConnectionType = ConnectionTypes.USB
         _ConnectionStructure.ModBusAddr = 1
         _ConnectionStructure.ScanInterval = 1500
@@ -2289,13 +2286,7 @@ Module MBVariable
         _ConnectionStructure.MaxRepeat = 5
         _ConnectionStructure.PackageDelay = WrTimeOut
 
-        If ConnectDevice() Then
-            connectResult = True
-        Else
-            connectResult = False
-        End If
-
-        Return connectResult
+        Return ConnectDevice()
     End Function
 
     ''' <summary>
@@ -2304,7 +2295,6 @@ Module MBVariable
     ''' </summary>
     Public Function ConnectDevice() As Boolean
         Dim deviceResult As Integer
-        Dim connectResult As Boolean = False
 
         ConnectionDataPack = _ConnectionStructure
 
@@ -2317,11 +2307,7 @@ Module MBVariable
                 deviceResult = SerialConnect2Device()
         End Select
 
-        If deviceResult > 0 Then
-            connectResult = True
-        End If
-
-        Return connectResult
+        Return deviceResult > 0
     End Function
 
     ''' <summary>
@@ -2578,10 +2564,7 @@ Module MBVariable
     ''' Pads a single hex digit to two, e.g. &amp;HA becomes "0A".
     ''' </summary>
     Private Function Byte_To_HexStr(ByVal byte_Input As Byte) As String
-        Dim hexStr As String
-        Dim sb As New StringBuilder(byte_Input * 2)
-        sb.Append(Hex(byte_Input))
-        hexStr = sb.ToString()
+        Dim hexStr As String = Hex(byte_Input)
         If hexStr.Length = 1 Then
             hexStr = "0" & hexStr
         End If
@@ -2624,8 +2607,7 @@ Module MBVariable
     ''' val2 is the high byte: (&amp;H34, &amp;H12) gives &amp;H1234.
     ''' </summary>
     Private Function BytesToUshort(ByVal val1 As Byte, ByVal val2 As Byte) As UInt16
-        Dim result As UInt16 = (CType(val2, UInt16) << 8) Or val1
-        Return result
+        Return (CType(val2, UInt16) << 8) Or val1
     End Function
 
 #End Region

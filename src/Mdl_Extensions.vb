@@ -16,9 +16,8 @@ Module Mdl_Extensions
             Return False
         End If
 
-        Dim myValue = value
         Dim dummy = 0
-        Return Integer.TryParse(myValue, dummy)
+        Return Integer.TryParse(value, dummy)
     End Function
 
     ''' <summary>
@@ -33,11 +32,10 @@ Module Mdl_Extensions
             Return False
         End If
 
-        Dim myValue = value
         Dim dummy As UInt16 = 0
         ' Negative values and values above 65535 return False. Example: "70000" is a valid integer
         ' but not a UShort.
-        Return UInt16.TryParse(myValue, dummy)
+        Return UInt16.TryParse(value, dummy)
     End Function
 
     ''' <summary>
@@ -52,10 +50,9 @@ Module Mdl_Extensions
             Return False
         End If
 
-        Dim myValue = value
         Dim dummy As UInt32 = 0
         ' Negative values and values above 4294967295 return False.
-        Return UInt32.TryParse(myValue, dummy)
+        Return UInt32.TryParse(value, dummy)
     End Function
 
 End Module
