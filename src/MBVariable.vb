@@ -523,14 +523,14 @@ Module MBVariable
     ''' </summary>
     Public Function MbTcpConnect(ByVal ip As String, ByVal port As UInt16) As String
         Dim mystr As String = Nothing
-        Dim myrouter As IPHostEntry
+        Dim hostEntry As IPHostEntry
 
         Try
             Dim myipaddress As IPAddress = New IPAddress(0)
             If (IPAddress.TryParse(ip, myipaddress) = False) Then
                 ' A host name resolves to its first DNS address.
-                myrouter = Dns.GetHostEntry(ip)
-                ip = myrouter.AddressList(0).ToString
+                hostEntry = Dns.GetHostEntry(ip)
+                ip = hostEntry.AddressList(0).ToString
             End If
 
             ' The socket family follows the parsed address, so IPv4 and IPv6 addresses both work.
@@ -575,7 +575,7 @@ Module MBVariable
     ''' </summary>
     Public Function MbAsyncTcpConnect(ByVal ip As String, ByVal port As UInt16) As String
         Dim mystr As String = Nothing
-        Dim myrouter As IPHostEntry
+        Dim hostEntry As IPHostEntry
 
         Try
             ' Eğer soket açık ise işlemleri yapma
@@ -588,8 +588,8 @@ Module MBVariable
 
             Dim myipaddress As IPAddress = New IPAddress(0)
             If (IPAddress.TryParse(ip, myipaddress) = False) Then
-                myrouter = Dns.GetHostEntry(ip)
-                ip = myrouter.AddressList(0).ToString
+                hostEntry = Dns.GetHostEntry(ip)
+                ip = hostEntry.AddressList(0).ToString
             End If
 
             MBTcpAsyc = New Socket(IPAddress.Parse(ip).AddressFamily, SocketType.Stream, ProtocolType.Tcp)
@@ -1362,7 +1362,7 @@ Module MBVariable
         statusgs = 0
         Dim _success As Boolean = True
         Dim strmessage As String = ""
-        Dim OrgTbyt As Byte = MBWordOfBlckVar
+        Dim LastBlckWords As Byte = MBWordOfBlckVar
         FailCount = 0
         Dim usbconchk As Boolean = False
 
@@ -1372,13 +1372,13 @@ Module MBVariable
         If (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
             ' Over USB a block holds at most 28 registers, so the whole range is split again.
             ' Example: 64 words in 1 block become 2 blocks of 28 and a last block of 8.
-            Dim DifNumber As Integer = MBWordOfBlckVar * MBNumOfBlckVar
-            If (DifNumber > UsbMaxRdDataSize) Then
+            Dim TotalWords As Integer = MBWordOfBlckVar * MBNumOfBlckVar
+            If (TotalWords > UsbMaxRdDataSize) Then
                 MBWordOfBlckVar = UsbMaxRdDataSize
-                OrgTbyt = UsbMaxRdDataSize
-                MBNumOfBlckVar = CType(DifNumber \ UsbMaxRdDataSize, Byte)
-                If ((DifNumber Mod UsbMaxRdDataSize) > 0) Then
-                    OrgTbyt = CType(DifNumber Mod UsbMaxRdDataSize And &HFF, Byte)
+                LastBlckWords = UsbMaxRdDataSize
+                MBNumOfBlckVar = CType(TotalWords \ UsbMaxRdDataSize, Byte)
+                If ((TotalWords Mod UsbMaxRdDataSize) > 0) Then
+                    LastBlckWords = CType(TotalWords Mod UsbMaxRdDataSize And &HFF, Byte)
                     MBNumOfBlckVar += 1
                 End If
             End If
@@ -1410,7 +1410,7 @@ Module MBVariable
 
             ' The last block shrinks only after its start address has been computed.
             If ((j = MBNumOfBlckVar) And (MBNumOfBlckVar > 1) And (ConnectionDataPack.ConnectionType = ConnectionTypes.USB)) Then
-                MBWordOfBlckVar = OrgTbyt
+                MBWordOfBlckVar = LastBlckWords
             End If
 
             If (StateProgress.Visible = True) Then
@@ -1591,7 +1591,7 @@ Module MBVariable
         statusgs = 0
         Dim _success As Boolean = True
         Dim strmessage As String = ""
-        Dim OrgTbyt As Byte = MBWordOfBlckVar
+        Dim LastBlckWords As Byte = MBWordOfBlckVar
         Dim usbconchk As Boolean = False
 
         RxBytCntr = 0
@@ -1600,13 +1600,13 @@ Module MBVariable
         If (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
             ' Over USB at most 26 registers fit one write, so e.g. 60 words become blocks of 26,
             ' 26 and 8.
-            Dim DifNumber As Integer = MBWordOfBlckVar * MBNumOfBlckVar
-            If (DifNumber > UsbMaxWrDataSize) Then
+            Dim TotalWords As Integer = MBWordOfBlckVar * MBNumOfBlckVar
+            If (TotalWords > UsbMaxWrDataSize) Then
                 MBWordOfBlckVar = UsbMaxWrDataSize
-                OrgTbyt = UsbMaxWrDataSize
-                MBNumOfBlckVar = CType(DifNumber \ UsbMaxWrDataSize, Byte)
-                If ((DifNumber Mod UsbMaxWrDataSize) > 0) Then
-                    OrgTbyt = CType(DifNumber Mod UsbMaxWrDataSize And &HFF, Byte)
+                LastBlckWords = UsbMaxWrDataSize
+                MBNumOfBlckVar = CType(TotalWords \ UsbMaxWrDataSize, Byte)
+                If ((TotalWords Mod UsbMaxWrDataSize) > 0) Then
+                    LastBlckWords = CType(TotalWords Mod UsbMaxWrDataSize And &HFF, Byte)
                     MBNumOfBlckVar += 1
                 End If
             End If
@@ -1630,7 +1630,7 @@ Module MBVariable
             usbconchk = False
 
             If ((j = MBNumOfBlckVar) And (MBNumOfBlckVar > 1)) And (ConnectionDataPack.ConnectionType = ConnectionTypes.USB) Then
-                MBWordOfBlckVar = OrgTbyt
+                MBWordOfBlckVar = LastBlckWords
             End If
 
             If (StateProgress.Visible = True) Then

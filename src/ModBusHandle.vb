@@ -455,19 +455,19 @@ Public Class ModBusHandle
     ''' </summary>
     Public Function CheckCRC(Data As Byte, DataCRC As Integer) As Integer
 
-        Dim CRCHigh As Byte
+        Dim CRCLowBit As Byte
         Dim j As Byte
         Dim tmp_StCRC As Integer = DataCRC
         tmp_StCRC = tmp_StCRC Xor Data
 
         For j = 0 To 7
 
-            CRCHigh = CByte(tmp_StCRC And &H1)
+            CRCLowBit = CByte(tmp_StCRC And &H1)
             ' Shift All bit to the to right one bit
             tmp_StCRC = (tmp_StCRC \ 2) And &H7FFF
 
-            ' if high bit is 1 then XOR with poly
-            If (CRCHigh = 1) Then
+            ' if the bit shifted out is 1 then XOR with poly
+            If (CRCLowBit = 1) Then
                 tmp_StCRC = tmp_StCRC Xor &HA001
             End If
 
