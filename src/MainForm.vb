@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The main window: it creates the parts that the modules use (PollingTimer, StateLabel on the
-''' status strip, StateProgress, languageDict, _ConnectionStructure) and calls the module's jobs
-''' from its buttons.
+''' status strip, StateProgress, languageDict, _ConnectionStructure) and calls the module's
+''' functions from its buttons.
 ''' </summary>
 Public Class MainForm
     Inherits Form

@@ -1,6 +1,5 @@
 ''' <summary>
-''' The jobs as a user runs them: the main window, its buttons clicked, against the controller
-''' stand-in.
+''' The main window as a user works it, its buttons clicked, against the controller stand-in.
 ''' </summary>
 Public Class MainFormTests
     Implements IDisposable

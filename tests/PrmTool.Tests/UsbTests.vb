@@ -1,7 +1,7 @@
 ''' <summary>
-''' USB HID jobs through the program's own calls, on the stand-in of the Windows HID API, which
-''' forwards each frame to the controller stand-in; what is read or written over USB is checked over
-''' TCP/IP.
+''' USB HID transfers and boot commands through the program's own calls, on the stand-in of the
+''' Windows HID API, which forwards each frame to the controller stand-in; what is read or written
+''' over USB is checked over TCP/IP.
 ''' </summary>
 Public Class UsbTests
     Implements IDisposable
