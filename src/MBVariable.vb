@@ -356,7 +356,7 @@ Module MBVariable
         regaddrs = regaddrs Or MBRxBuf(3)
         Dim tmp As Integer
 
-        If RequestType <> &H23 Then
+        If RequestType <> RqstTypRdHldRegDaltero Then
             Dim j2 As Integer
 
             j2 = MBWordOfBlckVar - 1
@@ -454,19 +454,19 @@ Module MBVariable
     ''' write-multiple-registers request can carry; reads use the same limit here.
     ''' </summary>
     Public Sub SetMBVars(ByVal Addr As UInt16, ByVal wrd As Byte, ByVal blck As Byte)
-        If Addr < 0 Or Addr > &HFFFF Then
+        If Addr < MBDtAddrMin Or Addr > MBDtAddrMax Then
             MBDtAddrVar = MBDtAddrDef
         Else
             MBDtAddrVar = Addr
         End If
 
-        If (wrd < 1 Or wrd > 123) Then
+        If (wrd < MBWordOfBlckMin Or wrd > MBWordOfBlckMax) Then
             MBWordOfBlckVar = MBWordOfBlckDef
         Else
             MBWordOfBlckVar = wrd
         End If
 
-        If (blck < 1 Or blck > 255) Then
+        If (blck < MBNumOfBlckMin Or blck > MBNumOfBlckMax) Then
             MBNumOfBlckVar = MBNumOfBlckDef
         Else
             MBNumOfBlckVar = blck
@@ -477,17 +477,17 @@ Module MBVariable
     ''' Same rules, taking row Ix of param: column 0 address, 1 words per block, 2 block count.
     ''' </summary>
     Public Sub SetMBVars(ByVal param(,) As Integer, ByVal Ix As Integer)
-        If (param(Ix, 0) < 0 Or param(Ix, 0) > &HFFFF) Then
+        If (param(Ix, 0) < MBDtAddrMin Or param(Ix, 0) > MBDtAddrMax) Then
             MBDtAddrVar = MBDtAddrDef
         Else
             MBDtAddrVar = param(Ix, 0)
         End If
-        If (param(Ix, 1) < 1 Or param(Ix, 1) > 123) Then
+        If (param(Ix, 1) < MBWordOfBlckMin Or param(Ix, 1) > MBWordOfBlckMax) Then
             MBWordOfBlckVar = MBWordOfBlckDef
         Else
             MBWordOfBlckVar = param(Ix, 1)
         End If
-        If (param(Ix, 2) < 1 Or param(Ix, 2) > 255) Then
+        If (param(Ix, 2) < MBNumOfBlckMin Or param(Ix, 2) > MBNumOfBlckMax) Then
             MBNumOfBlckVar = MBNumOfBlckDef
         Else
             MBNumOfBlckVar = param(Ix, 2)
@@ -1158,7 +1158,7 @@ Module MBVariable
         ElseIf RqstTyp = RqstTypRdHldRegDaltero Then
             ' RequestType &H23 also makes Inıt_Data check the echoed start address before storing
             ' data.
-            RequestType = &H23
+            RequestType = RqstTypRdHldRegDaltero
             wlength = MBHandFunction.MBReadHoldingRegisterDaltero(MBSlvAddrVar, MBDtAddrVar, MBWordOfBlckVar, MBTxBuf)
             FuncCode = "ModBusDaltero"
 
@@ -2280,10 +2280,10 @@ Module MBVariable
     ''' </summary>
     Public Function UsbConnect() As Boolean
         _ConnectionStructure.ConnectionType = ConnectionTypes.USB
-        _ConnectionStructure.ModBusAddr = 1
-        _ConnectionStructure.ScanInterval = 1500
+        _ConnectionStructure.ModBusAddr = MBUsbSlvAddrDef
+        _ConnectionStructure.ScanInterval = MBUsbPollTimeDef
         _ConnectionStructure.Timeout = WrTimeOut
-        _ConnectionStructure.MaxRepeat = 5
+        _ConnectionStructure.MaxRepeat = MBUsbRqstRptDef
         _ConnectionStructure.PackageDelay = WrTimeOut
 
         Return ConnectDevice()
