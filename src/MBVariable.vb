@@ -1113,6 +1113,13 @@ Module MBVariable
     End Sub
 
     ''' <summary>
+    ''' The MBErrCode name of a Modbus exception code, or the code's number past the named ones.
+    ''' </summary>
+    Private Function MBErrCodeStr(ByVal errCode As Byte) As String
+        Return If(errCode < MBErrCode.Length, MBErrCode(errCode), CStr(errCode))
+    End Function
+
+    ''' <summary>
     ''' Clamps a copy length to the room left in dest from destIndex, never below 0. Example: 255
     ''' bytes into a 257-byte buffer at index 6 gives 251.
     ''' </summary>
@@ -1475,7 +1482,7 @@ Module MBVariable
                     strmessage = ""
                     tmpvar = 1
                 Case 2
-                    strmessage = "Modbus Error : " & If(MBHandFunction.MBFuncErrCode < MBErrCode.Length, MBErrCode(MBHandFunction.MBFuncErrCode), CStr(MBHandFunction.MBFuncErrCode))
+                    strmessage = "Modbus Error : " & MBErrCodeStr(MBHandFunction.MBFuncErrCode)
                     tmpvar = 2
                     CreateLogFile(MBTxBuf, "Modbus Error", DateTime.Now)
                     Return tmpvar
@@ -1706,7 +1713,7 @@ Module MBVariable
                     strmessage = ""
                     tmpvar = 1
                 Case 2
-                    strmessage = "Modbus Error : " & If(MBHandFunction.MBFuncErrCode < MBErrCode.Length, MBErrCode(MBHandFunction.MBFuncErrCode), CStr(MBHandFunction.MBFuncErrCode))
+                    strmessage = "Modbus Error : " & MBErrCodeStr(MBHandFunction.MBFuncErrCode)
                     CreateLogFile(MBTxBuf, "Modbus Error", DateTime.Now)
                     tmpvar = 2
                 Case 3
@@ -1834,7 +1841,7 @@ Module MBVariable
                 strmessage = ""
                 tmpvar = 1
             Case 2
-                strmessage = "Modbus Error : " & If(MBHandFunction.MBFuncErrCode < MBErrCode.Length, MBErrCode(MBHandFunction.MBFuncErrCode), CStr(MBHandFunction.MBFuncErrCode))
+                strmessage = "Modbus Error : " & MBErrCodeStr(MBHandFunction.MBFuncErrCode)
                 tmpvar = 2
             Case 3
                 strmessage = "Device Not Responding ! "
