@@ -2318,6 +2318,19 @@ Module MBVariable
     End Function
 
     ''' <summary>
+    ''' Clears the abort flag and takes the slave address, timeout and retries that every connection
+    ''' type shares from _ConnectionStructure. A ModBusAddr or MaxRepeat outside the Byte range
+    ''' throws.
+    ''' </summary>
+    Private Sub SetConnectionVars()
+        FastRqstRspns = False
+
+        MBSlvAddrVar = CByte(_ConnectionStructure.ModBusAddr)
+        MBTimeOutVar = _ConnectionStructure.Timeout
+        MBRqstRptVar = CByte(_ConnectionStructure.MaxRepeat)
+    End Sub
+
+    ''' <summary>
     ''' Returns 1 when the HID device is found, 0 when it is not, and -1 on an exception, such as
     ''' ModBusAddr or MaxRepeat outside the Byte range.
     ''' </summary>
@@ -2325,11 +2338,7 @@ Module MBVariable
         Dim connectResult As Integer = 0
 
         Try
-            FastRqstRspns = False
-
-            MBSlvAddrVar = CByte(_ConnectionStructure.ModBusAddr)
-            MBTimeOutVar = _ConnectionStructure.Timeout
-            MBRqstRptVar = CByte(_ConnectionStructure.MaxRepeat)
+            SetConnectionVars()
             ' TCP settings are copied too, keeping whatever _ConnectionStructure already held.
             MBTcpAddrStr = _ConnectionStructure.TCPIPAddr
             MBPollTimeVar = _ConnectionStructure.ScanInterval
@@ -2357,11 +2366,7 @@ Module MBVariable
         Dim connectResult As Integer = 0
 
         Try
-            FastRqstRspns = False
-
-            MBSlvAddrVar = CByte(_ConnectionStructure.ModBusAddr)
-            MBTimeOutVar = _ConnectionStructure.Timeout
-            MBRqstRptVar = CByte(_ConnectionStructure.MaxRepeat)
+            SetConnectionVars()
             MBTcpAddrStr = _ConnectionStructure.TCPIPAddr
             MBTcpPortNo = CUShort(_ConnectionStructure.ModBusPort)
             MBPollTimeVar = _ConnectionStructure.ScanInterval
@@ -2389,11 +2394,7 @@ Module MBVariable
         Dim bitsPerByte As Integer
 
         Try
-            FastRqstRspns = False
-
-            MBSlvAddrVar = CByte(_ConnectionStructure.ModBusAddr)
-            MBTimeOutVar = _ConnectionStructure.Timeout
-            MBRqstRptVar = CByte(_ConnectionStructure.MaxRepeat)
+            SetConnectionVars()
             MBPollTimeVar = _ConnectionStructure.ScanInterval
 
             If MBSerPort.IsOpen Then
